@@ -6,11 +6,11 @@ Imports MySql.Data.MySqlClient
 Public Module Page
     Public Const Address As String = "http://127.0.0.1:8080/Inventory/DeliveryOrderExportToExcel.aspx"
     Private ReadOnly Client As New HttpClient()
+    Private ReadOnly Config As XDocument = XDocument.Load(IO.Path.Combine(AppContext.BaseDirectory, "..", "..", "..", "..", "src", "web.config"))
 
     ' Runs a statement with the values as the parameters @0, @1, ...
     Public Function Sql(ByVal command As String, ByVal ParamArray values() As Object) As DataTable
-        Dim config = XDocument.Load(IO.Path.Combine(AppContext.BaseDirectory, "..", "..", "..", "..", "src", "web.config"))
-        Using cnn As New MySqlConnection(config...<add>.First().@connectionString)
+        Using cnn As New MySqlConnection(Config...<add>.First().@connectionString)
             Dim cmd As New MySqlCommand(command, cnn)
             For i As Integer = 0 To values.Length - 1
                 cmd.Parameters.AddWithValue("@" & i, values(i))
