@@ -666,9 +666,11 @@ Partial Class Inventory_DeliveryOrderExportToExcel
             Response.ContentEncoding = System.Text.Encoding.GetEncoding("utf-8")
             Response.AppendHeader("Content-Disposition", "attachment; filename=" & FileName & ".xls")
             Response.Write(strExcel.ToString)
-            ' Ending the response keeps the page's own HTML out of the downloaded file.
+            ' Ending the response keeps the page's own HTML out of the downloaded file. Its
+            ' ThreadAbortException is left to the page: caught here, Mono does not always raise it
+            ' again, and the page's HTML then follows the workbook.
             Response.End()
-        Catch ex As Exception
+        Catch ex As Exception When Not TypeOf ex Is System.Threading.ThreadAbortException
 
         End Try
     End Sub
