@@ -20,8 +20,7 @@ Partial Class Inventory_DeliveryOrderExportToExcel
     Dim txtStatus2 As String = ""
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        ' Any exception is swallowed, so a failure part-way through leaves the later controls
-        ' unfilled.
+        ' An exception stops the filling part-way and is shown in place of the report.
         Try
             ' The connection is opened on every request, postbacks included, because the event
             ' handlers also use objCnn.
@@ -63,6 +62,7 @@ Partial Class Inventory_DeliveryOrderExportToExcel
 
             End If
         Catch ex As Exception
+            Me.resultText.InnerHtml = Server.HtmlEncode(ex.Message)
 
         End Try
     End Sub
@@ -224,7 +224,7 @@ Partial Class Inventory_DeliveryOrderExportToExcel
                 dtmOrderDate = dtData.Rows(i).Item("documentdate")
                 Str.Append("<td>" & dtmOrderDate.ToString("yyyy-MM-dd", InvC) & "</td>")
 
-                Str.Append("<td>" & dtData.Rows(i).Item("productlevelname") & "</td>")
+                Str.Append("<td>" & Server.HtmlEncode(dtData.Rows(i).Item("productlevelname")) & "</td>")
 
                 If Not IsDBNull(dtData.Rows(i).Item("filename")) Then
 
@@ -559,24 +559,25 @@ Partial Class Inventory_DeliveryOrderExportToExcel
                 For i As Integer = 0 To dtData.Rows.Count - 1
                     Dim dtmOrderDate As Date = dtData.Rows(i).Item("DocumentDate")
                     ssExcelWorksheetData.Append(vbCrLf & "<Row>")
-                    ssExcelWorksheetData.Append("<Cell><Data ss:Type=""String"">" & dtData.Rows(i).Item("storerkey") & "</Data></Cell>")
+                    ssExcelWorksheetData.Append("<Cell><Data ss:Type=""String"">" & System.Security.SecurityElement.Escape(dtData.Rows(i).Item("storerkey")) & "</Data></Cell>")
                     ' The SO# column is always written empty.
                     ssExcelWorksheetData.Append("<Cell><Data ss:Type=""String""></Data></Cell>")
-                    ssExcelWorksheetData.Append("<Cell><Data ss:Type=""String"">" & dtData.Rows(i).Item("customercode") & "</Data></Cell>")
-                    ssExcelWorksheetData.Append("<Cell><Data ss:Type=""String"">" & dtData.Rows(i).Item("MaterialCode") & "</Data></Cell>")
-                    ssExcelWorksheetData.Append("<Cell><Data ss:Type=""String"">" & dtData.Rows(i).Item("MaterialName") & "</Data></Cell>")
+                    ssExcelWorksheetData.Append("<Cell><Data ss:Type=""String"">" & System.Security.SecurityElement.Escape(dtData.Rows(i).Item("customercode")) & "</Data></Cell>")
+                    ssExcelWorksheetData.Append("<Cell><Data ss:Type=""String"">" & System.Security.SecurityElement.Escape(dtData.Rows(i).Item("MaterialCode")) & "</Data></Cell>")
+                    ssExcelWorksheetData.Append("<Cell><Data ss:Type=""String"">" & System.Security.SecurityElement.Escape(dtData.Rows(i).Item("MaterialName")) & "</Data></Cell>")
 
-                    ssExcelWorksheetData.Append("<Cell><Data ss:Type=""String"">" & dtData.Rows(i).Item("UnitName") & "</Data></Cell>")
+                    ssExcelWorksheetData.Append("<Cell><Data ss:Type=""String"">" & System.Security.SecurityElement.Escape(dtData.Rows(i).Item("UnitName")) & "</Data></Cell>")
                     ' The quantity is written as a String cell, not a Number cell.
                     ssExcelWorksheetData.Append("<Cell><Data ss:Type=""String"">" & dtData.Rows(i).Item("ProductAmount") & "</Data></Cell>")
                     ssExcelWorksheetData.Append("<Cell><Data ss:Type=""String"">" & dtmOrderDate.ToString("yyyy-MM-dd", InvC) & "</Data></Cell>")
-                    ssExcelWorksheetData.Append("<Cell><Data ss:Type=""String"">" & dtData.Rows(i).Item("productlevelname") & "</Data></Cell>")
+                    ssExcelWorksheetData.Append("<Cell><Data ss:Type=""String"">" & System.Security.SecurityElement.Escape(dtData.Rows(i).Item("productlevelname")) & "</Data></Cell>")
                     ssExcelWorksheetData.Append("</Row>")
                 Next
 
             End If
         Catch ex As Exception
-
+            ' A row that fails stops the export, so no part of the file is sent or recorded.
+            Throw
         End Try
 
         ssExcelWorksheetData.Append(vbCrLf & "</Table>")
@@ -671,7 +672,7 @@ Partial Class Inventory_DeliveryOrderExportToExcel
             ' again, and the page's HTML then follows the workbook.
             Response.End()
         Catch ex As Exception When Not TypeOf ex Is System.Threading.ThreadAbortException
-
+            Me.resultText.InnerHtml = Server.HtmlEncode(ex.Message)
         End Try
     End Sub
 

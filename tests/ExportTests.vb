@@ -35,6 +35,20 @@ Public Class ExportTests
                      Rows(Post(page, "ddlDocumentStatus=2&btnShowReport=Show report")))
     End Sub
 
+    ' Names with markup characters stay text, in the workbook and in the report.
+    <Fact>
+    Public Sub ExportAndReportEscapeNames()
+        Seed()
+        Sql("UPDATE materials SET materialname='Rice & <Beans>' WHERE materialid=10")
+        Sql("UPDATE productlevel SET productlevelname='East & <Co>' WHERE productlevelid=3")
+        Dim page = Open()
+        Assert.Contains("<td>East &amp; &lt;Co&gt;</td>", page)
+        Dim workbook = XDocument.Parse(Send(page, "ddlWhareHouse=3", Export).Content.ReadAsStringAsync().Result)
+        Dim values = workbook.Descendants().Where(Function(e) e.Name.LocalName = "Data").Select(Function(d) d.Value)
+        Assert.Contains("Rice & <Beans>", values)
+        Assert.Contains("East & <Co>", values)
+    End Sub
+
     <Fact>
     Public Sub ReExportReplacesTheExportRecord()
         Seed()
