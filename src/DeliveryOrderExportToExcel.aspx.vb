@@ -401,7 +401,7 @@ Partial Class Inventory_DeliveryOrderExportToExcel
         Dim toDate As Date
         Dim FromDate As Date
 
-        Dim strWhere As String = ""
+        Dim strSql As String = ""
         Dim arrWhere(2) As String
 
         Try
@@ -415,12 +415,12 @@ Partial Class Inventory_DeliveryOrderExportToExcel
         Catch ex As Exception
         End Try
 
-        strWhere = "SELECT d.documentid,d.shopid,d.documenttypeid,d.documentyear,d.documentmonth,d.documentnumber,d.documentdate " & _
+        strSql = "SELECT d.documentid,d.shopid,d.documenttypeid,d.documentyear,d.documentmonth,d.documentnumber,d.documentdate " & _
                    ",sx.companycode,sx.whshopcode,CONCAT('BRITETIX-',sx.companycode) AS storerkey, CONCAT(sx.whshopcode,'-' ,sx.companycode)AS customercode" & _
                    ",pl.productlevelcode,pl.productlevelname" & _
                    ", mpd.filename,mpd.insertdate" & _
                    " FROM document d"
-        strWhere &= " INNER JOIN shopextdata sx ON d.shopid=sx.shopid" & _
+        strSql &= " INNER JOIN shopextdata sx ON d.shopid=sx.shopid" & _
                     " INNER JOIN productlevel pl ON d.shopid=pl.productlevelid"
 
         ' Status 1 lists documents never exported, using a LEFT JOIN plus the IS NULL check below.
@@ -428,35 +428,35 @@ Partial Class Inventory_DeliveryOrderExportToExcel
         ' everything.
         Select Case ddlDocumentStatus.SelectedValue
             Case 1 'Export
-                strWhere &= " LEFT JOIN mapping_exportrequestdocument mpd " & _
+                strSql &= " LEFT JOIN mapping_exportrequestdocument mpd " & _
                             " ON d.documentid=mpd.documentid AND d.shopid=mpd.shopid"
             Case 2 'Exported
-                strWhere &= " INNER JOIN mapping_exportrequestdocument mpd" & _
+                strSql &= " INNER JOIN mapping_exportrequestdocument mpd" & _
                             " ON d.documentid=mpd.documentid AND d.shopid=mpd.shopid"
             Case Else
-                strWhere &= " LEFT JOIN mapping_exportrequestdocument mpd" & _
+                strSql &= " LEFT JOIN mapping_exportrequestdocument mpd" & _
                             " ON d.documentid=mpd.documentid AND d.shopid=mpd.shopid"
         End Select
 
         ' Both date bounds are inclusive.
-        strWhere &= " WHERE d.documenttypeid=17 AND d.documentdate >=" & Utilitys.FormatDate(FromDate) & _
+        strSql &= " WHERE d.documenttypeid=17 AND d.documentdate >=" & Utilitys.FormatDate(FromDate) & _
                     " AND d.documentdate <=" & Utilitys.FormatDate(toDate)
 
         ' A value of -1 means every warehouse of the selected company.
         If ddlWhareHouse.SelectedValue <> -1 Then
-            strWhere &= " AND d.shopid IN(SELECT shopid FROM shopextdata WHERE companycode='" & MySqlHelper.EscapeString(companyCode) & "' AND shopid=" & CLng(ddlWhareHouse.SelectedValue) & ")"
+            strSql &= " AND d.shopid IN(SELECT shopid FROM shopextdata WHERE companycode='" & MySqlHelper.EscapeString(companyCode) & "' AND shopid=" & CLng(ddlWhareHouse.SelectedValue) & ")"
         Else
-            strWhere &= " AND d.shopid IN(SELECT shopid FROM shopextdata WHERE companycode='" & MySqlHelper.EscapeString(companyCode) & "')"
+            strSql &= " AND d.shopid IN(SELECT shopid FROM shopextdata WHERE companycode='" & MySqlHelper.EscapeString(companyCode) & "')"
         End If
 
         Select Case ddlDocumentStatus.SelectedValue
             Case 1 'Export
-                strWhere &= " AND mpd.documentid is null"
+                strSql &= " AND mpd.documentid is null"
             Case 2 'Exported
             Case Else
         End Select
 
-        dt = objDB.List(strWhere, objCnn)
+        dt = objDB.List(strSql, objCnn)
 
         Return dt
     End Function
@@ -469,7 +469,7 @@ Partial Class Inventory_DeliveryOrderExportToExcel
         Dim toDate As Date
         Dim FromDate As Date
 
-        Dim strWhere As String = ""
+        Dim strSql As String = ""
         Dim arrWhere(2) As String
 
         Try
@@ -480,7 +480,7 @@ Partial Class Inventory_DeliveryOrderExportToExcel
         Catch ex As Exception
         End Try
 
-        strWhere = "SELECT d.documentid,d.shopid,d.documenttypeid,d.documentyear,d.documentmonth,d.documentnumber,d.documentdate " & _
+        strSql = "SELECT d.documentid,d.shopid,d.documenttypeid,d.documentyear,d.documentmonth,d.documentnumber,d.documentdate " & _
                    ",dd.*" & _
                    ",sx.companycode,sx.whshopcode,CONCAT('BRITETIX-',sx.companycode) AS storerkey, CONCAT(sx.whshopcode,'-' ,sx.companycode)AS customercode" & _
                    ",pl.productlevelcode,pl.productlevelname" & _
@@ -492,40 +492,40 @@ Partial Class Inventory_DeliveryOrderExportToExcel
         ' Because the docdetail join is an INNER JOIN, putting the company and warehouse filter in
         ' its ON clause restricts rows the same way a WHERE condition would.
         If ddlWhareHouse.SelectedValue <> -1 Then
-            strWhere &= " AND d.shopid IN(SELECT shopid FROM shopextdata WHERE companycode='" & MySqlHelper.EscapeString(companyCode) & "' AND shopid=" & CLng(ddlWhareHouse.SelectedValue) & ")"
+            strSql &= " AND d.shopid IN(SELECT shopid FROM shopextdata WHERE companycode='" & MySqlHelper.EscapeString(companyCode) & "' AND shopid=" & CLng(ddlWhareHouse.SelectedValue) & ")"
         Else
-            strWhere &= " AND d.shopid IN(SELECT shopid FROM shopextdata WHERE companycode='" & MySqlHelper.EscapeString(companyCode) & "')"
+            strSql &= " AND d.shopid IN(SELECT shopid FROM shopextdata WHERE companycode='" & MySqlHelper.EscapeString(companyCode) & "')"
         End If
 
-        strWhere &= " INNER JOIN materials m ON dd.productid=m.materialid" & _
+        strSql &= " INNER JOIN materials m ON dd.productid=m.materialid" & _
                     " INNER JOIN shopextdata sx ON d.shopid=sx.shopid" & _
                     " INNER JOIN productlevel pl ON d.shopid=pl.productlevelid"
 
         Select Case ddlDocumentStatus.SelectedValue
             Case 1 'Export
-                strWhere &= " LEFT JOIN mapping_exportrequestdocument mpd " & _
+                strSql &= " LEFT JOIN mapping_exportrequestdocument mpd " & _
                             " ON d.documentid=mpd.documentid AND d.shopid=mpd.shopid"
             Case 2 'Exported
-                strWhere &= " INNER JOIN mapping_exportrequestdocument mpd" & _
+                strSql &= " INNER JOIN mapping_exportrequestdocument mpd" & _
                             " ON d.documentid=mpd.documentid AND d.shopid=mpd.shopid"
             Case Else
-                strWhere &= " LEFT JOIN mapping_exportrequestdocument mpd" & _
+                strSql &= " LEFT JOIN mapping_exportrequestdocument mpd" & _
                             " ON d.documentid=mpd.documentid AND d.shopid=mpd.shopid"
         End Select
 
-        strWhere &= " WHERE d.documenttypeid=17 AND d.documentdate >=" & Utilitys.FormatDate(FromDate) & _
+        strSql &= " WHERE d.documenttypeid=17 AND d.documentdate >=" & Utilitys.FormatDate(FromDate) & _
                     " AND d.documentdate <=" & Utilitys.FormatDate(toDate)
 
         ' This keeps the same status rule as getDocument, so both queries select the same
         ' documents.
         Select Case ddlDocumentStatus.SelectedValue
             Case 1 'Export
-                strWhere &= " AND mpd.documentid is null"
+                strSql &= " AND mpd.documentid is null"
             Case 2 'Exported
             Case Else
         End Select
 
-        dt = objDB.List(strWhere, objCnn)
+        dt = objDB.List(strSql, objCnn)
 
         Return dt
     End Function
