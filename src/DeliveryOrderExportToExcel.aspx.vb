@@ -402,7 +402,6 @@ Partial Class Inventory_DeliveryOrderExportToExcel
         Dim FromDate As Date
 
         Dim strSql As String = ""
-        Dim arrWhere(2) As String
 
         Try
             ' The dates are built only when all six selectors are above -1. An impossible date
@@ -470,7 +469,6 @@ Partial Class Inventory_DeliveryOrderExportToExcel
         Dim FromDate As Date
 
         Dim strSql As String = ""
-        Dim arrWhere(2) As String
 
         Try
             If RdoDocs_DdlYear.SelectedValue > -1 And RdoDocs_DdlMonth.SelectedValue > -1 And RdoDocs_DdlDay.SelectedValue > -1 And RdoDoce_DdlYear.SelectedValue > -1 And RdoDoce_DdlMonth.SelectedValue > -1 And RdoDoce_DdlDay.SelectedValue > -1 Then
@@ -535,8 +533,6 @@ Partial Class Inventory_DeliveryOrderExportToExcel
         Dim ssExcelWorksheetData As New StringBuilder
 
         Dim xResult As String
-        Dim result As New DataTable
-        Dim dt As New DataTable
 
         ssExcelWorksheetData.Append("<Worksheet ss:Name=""Data"">")
         ssExcelWorksheetData.Append(vbCrLf & "<Table>")
@@ -666,7 +662,7 @@ Partial Class Inventory_DeliveryOrderExportToExcel
             Response.Charset = "utf-8"
             Response.ContentEncoding = System.Text.Encoding.GetEncoding("utf-8")
             Response.AppendHeader("Content-Disposition", "attachment; filename=" & FileName & ".xls")
-            Response.Write(strExcel.ToString)
+            Response.Write(strExcel)
             ' Ending the response keeps the page's own HTML out of the downloaded file. Its
             ' ThreadAbortException is left to the page: caught here, Mono does not always raise it
             ' again, and the page's HTML then follows the workbook.
